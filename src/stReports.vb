@@ -140,7 +140,7 @@ Public Class stReports
             " left outer join DummyCalTran x ON ds.SessionNumber=x.SessionNo AND DAYOFMONTH(a.SaleDate)=DAYOFMONTH(x.SaleDate) AND MONTH(a.SaleDate)=MONTH(x.SaleDate) and YEAR(a.SaleDate)=YEAR(x.SaleDate) AND tz.ZoneID=x.ZoneID" & _
             " where a.ReceiptID > 0 AND a.TransactionStatusID=2 group by tz.ZoneID,ds.SessionNumber,a.SaleDate,c.ProductGroupID,c.ProductGroupName,tz.ZoneName Order By tz.ZoneID,ds.SessionNumber,a.SaleDate"
 
-            PayCondition = "select CAST(CONCAT('S=',ds.SessionNumber,':D=',a.SaleDate,':Z=',tz.ZoneID) AS CHAR(200)) AS TransactionKey,b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, IsSale, IsVAT from ordertransaction" & cDB & " a, paydetail" & cDB & " b, paytype c left outer join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID" & _
+            PayCondition = "select CAST(CONCAT('S=',ds.SessionNumber,':D=',a.SaleDate,':Z=',tz.ZoneID) AS CHAR(200)) AS TransactionKey,b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, IsSale, IsVAT from (ordertransaction" & cDB & " a, paydetail" & cDB & " b, paytype c) left outer join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID" & _
             " left outer join TableNo tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID left outer join DummySession ds ON ss.SessionID=ds.SessionID AND ss.ComputerID=ds.ComputerID" & _
             " where a.TransactionStatusID=2 and a.transactionid=b.transactionid and a.computerid=b.computerid and b.PayTypeID=c.TypeID " & ConditionStr & " group by b.PayTypeID,c.PayType,IsSale,IsVAT,ds.SessionNumber,a.SaleDate,tz.ZoneID order by tz.ZoneID,ds.SessionNumber,a.SaleDate"
 
@@ -159,7 +159,7 @@ Public Class stReports
             " left outer join DummyCalTran x ON ds.SessionNumber=x.SessionNo AND MONTH(a.SaleDate)=x.SaleMonth and YEAR(a.SaleDate)=x.SaleYear AND tz.ZoneID=x.ZoneID" & _
             " where a.ReceiptID > 0 AND a.TransactionStatusID=2 group by tz.ZoneID,ds.SessionNumber,MONTH(a.SaleDate),YEAR(a.SaleDate),c.ProductGroupID,c.ProductGroupName,tz.ZoneName Order By tz.ZoneID,ds.SessionNumber,MONTH(a.SaleDate),YEAR(a.SaleDate)"
 
-            PayCondition = "select CAST(CONCAT('S=',ds.SessionNumber,':M=',MONTH(a.SaleDate),':Y=',YEAR(a.SaleDate),':Z=',tz.ZoneID) AS CHAR(200)) AS TransactionKey,b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, IsSale, IsVAT from ordertransaction" & cDB & " a, paydetail" & cDB & " b, paytype c left outer join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID" & _
+            PayCondition = "select CAST(CONCAT('S=',ds.SessionNumber,':M=',MONTH(a.SaleDate),':Y=',YEAR(a.SaleDate),':Z=',tz.ZoneID) AS CHAR(200)) AS TransactionKey,b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, IsSale, IsVAT from (ordertransaction" & cDB & " a, paydetail" & cDB & " b, paytype c) left outer join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID" & _
             " left outer join TableNo tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID left outer join DummySession ds ON ss.SessionID=ds.SessionID AND ss.ComputerID=ds.ComputerID" & _
             " where a.TransactionStatusID=2 and a.transactionid=b.transactionid and a.computerid=b.computerid and b.PayTypeID=c.TypeID " & ConditionStr & " group by b.PayTypeID,c.PayType,IsSale,IsVAT,ds.SessionNumber,MONTH(a.SaleDate),YEAR(a.SaleDate),tz.ZoneID order by tz.ZoneID,ds.SessionNumber,MONTH(a.SaleDate),YEAR(a.SaleDate)"
 
@@ -625,6 +625,8 @@ Public Class stReports
             strHTML = strHTML.Append("<td align=""right"" class=""smallText"">" & Format(dblTotalSale + dblTotalVAT, "##,##0.00") & "</td>")
             strHTML = strHTML.Append("<td align=""right"" class=""smallText"">" & Format(((dblTotalSale + dblTotalVAT) / dblTotalCustomer), "##,##0.00") & "</td>")
             GrandSubTotal = dblTotalSale + dblTotalVAT
+        Else
+            strHTML = strHTML.Append("<td align=""right"" class=""smallText"">" & Format(dblTotalSale / dblTotalCustomer, "##,##0.00") & "</td>")
         End If
 
         For i = 0 To PayTypeList.Rows.Count - 1
