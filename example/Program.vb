@@ -12,7 +12,7 @@ Module Program
         objCnn.Open()
 
         Dim objReport As New CheckSummaryByZone.stReports
-        Dim ColumnData As DataTable, PayTypeList As DataTable, PayTypeData As DataTable
+        Dim ColumnData As DataTable = Nothing, PayTypeList As DataTable = Nothing, PayTypeData As DataTable = Nothing
         Dim ViewOption As Integer = CInt(args(0))
         Dim ShopID As Integer = CInt(args(3))
         Dim dtTable As DataTable = objReport.SaleReportByGroup(ColumnData, PayTypeList, PayTypeData, ViewOption, args(1), args(2), ShopID, args(4), 0, 0, 1, objCnn)

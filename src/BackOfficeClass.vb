@@ -1,3 +1,4 @@
+' The configuration classes of the back office that stReports calls, written for this project: preferences and document types.
 Imports MySql.Data.MySqlClient
 
 Namespace Global.BackOfficeClass.Configuration

@@ -1,3 +1,4 @@
+' The database, date and receipt-number helpers of the POSMySQL library that stReports calls, written for this project.
 Imports MySql.Data.MySqlClient
 
 Namespace Global.POSMySQL.POSControl
