@@ -13,10 +13,7 @@ Namespace Global.BackOfficeClass.Configuration
         Public Function PropertyInfo(ByVal PropertyID As Integer, ByVal objCnn As MySqlConnection) As DataTable
             Dim objCmd As New MySqlCommand("select * from Property where PropertyID=@PropertyID", objCnn)
             objCmd.Parameters.AddWithValue("@PropertyID", PropertyID)
-            Dim dtTable As New DataTable
-            Dim objAdapter As New MySqlDataAdapter(objCmd)
-            objAdapter.Fill(dtTable)
-            Return dtTable
+            Return New POSMySQL.POSControl.CDBUtil().List(objCmd)
         End Function
 
     End Class
@@ -29,10 +26,7 @@ Namespace Global.BackOfficeClass.Configuration
             objCmd.Parameters.AddWithValue("@ComputerID", ComputerID)
             objCmd.Parameters.AddWithValue("@DocumentTypeID", CInt(DocumentTypeID))
             objCmd.Parameters.AddWithValue("@LangID", LangID)
-            Dim dtTable As New DataTable
-            Dim objAdapter As New MySqlDataAdapter(objCmd)
-            objAdapter.Fill(dtTable)
-            Return dtTable
+            Return New POSMySQL.POSControl.CDBUtil().List(objCmd)
         End Function
 
     End Class

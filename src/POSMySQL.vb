@@ -6,8 +6,12 @@ Namespace Global.POSMySQL.POSControl
     Public Class CDBUtil
 
         Public Function List(ByVal strSQL As String, ByVal objCnn As MySqlConnection) As DataTable
+            Return List(New MySqlCommand(strSQL, objCnn))
+        End Function
+
+        Public Function List(ByVal objCmd As MySqlCommand) As DataTable
             Dim dtTable As New DataTable
-            Dim objAdapter As New MySqlDataAdapter(strSQL, objCnn)
+            Dim objAdapter As New MySqlDataAdapter(objCmd)
             objAdapter.Fill(dtTable)
             Return dtTable
         End Function
