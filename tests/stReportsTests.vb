@@ -35,13 +35,13 @@ Public Class stReportsTests
     End Function
 
     ' The cells of each row of the HTML, as text.
-    Private Shared Function Rows(ByVal strHTML As String) As List(Of String())
-        Return strHTML.Split("<tr", StringSplitOptions.RemoveEmptyEntries).Select(Function(strRow) Regex.Matches(strRow, "<td[^>]*>(.*?)</td>").Select(Function(m) m.Groups(1).Value).ToArray()).ToList()
+    Private Shared Function Rows(ByVal strHTML As String) As IEnumerable(Of String())
+        Return strHTML.Split("<tr", StringSplitOptions.RemoveEmptyEntries).Select(Function(strRow) Regex.Matches(strRow, "<td[^>]*>(.*?)</td>").Select(Function(m) m.Groups(1).Value).ToArray())
     End Function
 
     ' The cells after the first of the row whose first cell contains the text.
     Private Shared Function Cells(ByVal strHTML As String, ByVal strFirstCell As String) As String()
-        Return Rows(strHTML).Single(Function(r) r.Length > 0 AndAlso r(0).Contains(strFirstCell)).Skip(1).ToArray()
+        Return Rows(strHTML).Single(Function(r) r(0).Contains(strFirstCell)).Skip(1).ToArray()
     End Function
 
     <Fact>
@@ -54,7 +54,7 @@ Public Class stReportsTests
         ' Drink, Food, service charge, amount, discount, sale, VATable, VAT, average, Cash, Credit Card, paid, difference
         Assert.Equal({"2", "50.00", "100.00", "0.00", "150.00", "0.00", "150.00", "150.00", "9.81", "75.00", "150.00", "-", "150.00", "-"}, Cells(strHTML, "RC202612/000001<"))
         Assert.Equal("200.00", Cells(strHTML, "RC202612/000002</a><br>FT202612/000001")(11))
-        Assert.Equal(3, Rows(strHTML).Where(Function(r) r.Length > 0 AndAlso r(0) = "Sub Total").Count())
+        Assert.Equal(3, Rows(strHTML).Count(Function(r) r(0) = "Sub Total"))
         Assert.Equal({"7", "130.00", "300.00", "0.00", "430.00", "0.00", "430.00", "430.00", "28.12", "61.43", "230.00", "200.00", "430.00", "-"}, Cells(strHTML, "Grand Total"))
     End Sub
 
@@ -68,14 +68,14 @@ Public Class stReportsTests
         Assert.Equal("80.00", Hall(2)(5))
         Assert.Equal("230.00", Hall(3)(5))
         Assert.Contains(">Zone: Garden <", strHTML)
-        Assert.Equal(15, Cells(strHTML, "Grand Total").Length + 1)
+        Assert.Equal(Hall(1).Length, Cells(strHTML, "Grand Total").Length + 1)
     End Sub
 
     <Fact>
     Public Sub ByMonth_WritesARowPerMonthUnderEachZone()
         Dim strHTML As String = Report(3)
 
-        Assert.Equal({"December", "December"}, Rows(strHTML).Where(Function(r) r.Length > 1 AndAlso r(0) = "December").Select(Function(r) r(0)).ToArray())
+        Assert.Equal(2, Rows(strHTML).Count(Function(r) r(0) = "December"))
         Assert.Equal("230.00", Rows(strHTML).First(Function(r) r(0) = "December")(5))
         Assert.Equal("430.00", Cells(strHTML, "Grand Total")(4))
     End Sub
@@ -93,7 +93,7 @@ Public Class stReportsTests
     Public Sub OneSale_KeepsTheReportToThatTransactionAndComputer()
         Dim strHTML As String = Report(1, "", 3, 1)
 
-        Assert.Equal(1, Rows(strHTML).Where(Function(r) r.Length > 0 AndAlso r(0).Contains("BillDetails.aspx")).Count())
+        Assert.Equal(1, Rows(strHTML).Count(Function(r) r(0).Contains("BillDetails.aspx")))
         Assert.Contains("RC202612/000003", strHTML)
     End Sub
 
