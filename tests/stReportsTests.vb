@@ -155,7 +155,7 @@ Public Class stReportsTests
         Execute("UPDATE OrderTransaction SET TransactionStatusID=99 WHERE TransactionID=1")
         Dim strHTML As String = Report(1)
 
-        Assert.Contains("class=""smallRedText"">" & "<a class=""smallText""", strHTML)
+        Assert.Contains("class=""smallRedText""><a class=""smallText""", strHTML)
         Assert.Contains("RC202612/000001</a> (Voided)<", strHTML)
         Assert.Equal("280.00", Cells(strHTML, "Grand Total")(4))
     End Sub
