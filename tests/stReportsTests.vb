@@ -10,22 +10,18 @@ Public Class stReportsTests
 
     Private objCnn As MySqlConnection
     Private objReport As New stReports
+    Private objDB As New POSMySQL.POSControl.CDBUtil
 
     Public Sub New()
         Dim strConnection As String = Environment.GetEnvironmentVariable("CHECKSUMMARY_DB")
         If strConnection = "" Then strConnection = "Server=127.0.0.1;Port=3307;Database=checksummary;Uid=report;Pwd=report"
         objCnn = New MySqlConnection(strConnection)
         objCnn.Open()
-        Execute(IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "sample.sql")))
+        objDB.sqlExecute(IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "sample.sql")), objCnn)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         objCnn.Close()
-    End Sub
-
-    Private Sub Execute(ByVal strSQL As String)
-        Dim objCmd As New MySqlCommand(strSQL, objCnn)
-        objCmd.ExecuteNonQuery()
     End Sub
 
     Private Function Report(ByVal ViewOption As Integer, Optional ByVal ZoneID As String = "", Optional ByVal TransactionID As Integer = 0, Optional ByVal ComputerID As Integer = 0) As String
@@ -99,7 +95,7 @@ Public Class stReportsTests
 
     <Fact>
     Public Sub GetSalePayType_ListsThePayTypesOfPaidReceiptsInThePeriod()
-        Execute("UPDATE OrderTransaction SET TransactionStatusID=99 WHERE TransactionID=2")
+        objDB.sqlExecute("UPDATE OrderTransaction SET TransactionStatusID=99 WHERE TransactionID=2", objCnn)
 
         Dim PayTypeList As DataTable = objReport.GetSalePayType("1", "'2026-12-01'", "'2027-01-01'", objCnn)
         Assert.Equal({"Cash"}, PayTypeList.Rows.Cast(Of DataRow).Select(Function(r) r("PayTypeName").ToString).ToArray())
@@ -109,7 +105,7 @@ Public Class stReportsTests
 
     <Fact>
     Public Sub VATExcluded_ShowsAmountsWithoutVATAndTheTotalWithVAT()
-        Execute("UPDATE ProductLevel SET DisplayReceiptVATableType=2")
+        objDB.sqlExecute("UPDATE ProductLevel SET DisplayReceiptVATableType=2", objCnn)
         Dim strHTML As String = Report(1)
 
         ' Drink, Food, service charge, amount, discount, sale, VATable, VAT, with VAT, average, Cash, Credit Card, paid, difference
@@ -119,7 +115,7 @@ Public Class stReportsTests
 
     <Fact>
     Public Sub PrepaidDiscount_ShowsPaidOverDiscountAndThePaidLessDiscount()
-        Execute("UPDATE PayType SET PrepaidDiscountPercent=10 WHERE TypeID=1; UPDATE PayDetail SET PrepaidDiscountPercent=10 WHERE PayTypeID=1")
+        objDB.sqlExecute("UPDATE PayType SET PrepaidDiscountPercent=10 WHERE TypeID=1; UPDATE PayDetail SET PrepaidDiscountPercent=10 WHERE PayTypeID=1", objCnn)
         Dim strHTML As String = Report(1)
 
         Assert.Equal({"150.00/15.00", "-", "150.00", "-", "135.00"}, Cells(strHTML, "RC202612/000001<").Skip(10).ToArray())
@@ -128,11 +124,11 @@ Public Class stReportsTests
 
     <Fact>
     Public Sub CopyTables_ReadPayAndFullTaxInvoiceFromTheShopsTables()
-        Execute("UPDATE Property SET ImportDataToCopyTable=1")
+        objDB.sqlExecute("UPDATE Property SET ImportDataToCopyTable=1", objCnn)
         For Each strTable As String In {"OrderTransaction", "PayDetail", "OrderTransactionFullTaxInvoice"}
-            Execute("DROP TABLE IF EXISTS " & strTable & "0001; CREATE TABLE " & strTable & "0001 SELECT * FROM " & strTable)
+            objDB.sqlExecute("DROP TABLE IF EXISTS " & strTable & "0001; CREATE TABLE " & strTable & "0001 SELECT * FROM " & strTable, objCnn)
         Next
-        Execute("UPDATE PayDetail0001 SET Amount=140 WHERE TransactionID=1; UPDATE OrderTransactionFullTaxInvoice0001 SET TransactionID=1")
+        objDB.sqlExecute("UPDATE PayDetail0001 SET Amount=140 WHERE TransactionID=1; UPDATE OrderTransactionFullTaxInvoice0001 SET TransactionID=1", objCnn)
         Dim strHTML As String = Report(1)
 
         Assert.Equal({"140.00", "-", "140.00", "-10.00"}, Cells(strHTML, "RC202612/000001</a><br>FT202612/000001").Skip(10).ToArray())
@@ -141,18 +137,18 @@ Public Class stReportsTests
 
     <Fact>
     Public Sub ReceiptHeader_ComesFromTheSalesDocTypeForACopyOrFrontSystemType1()
-        Execute("INSERT INTO DocumentType VALUES (3, 0, 1, 1, 'SV'); UPDATE OrderTransaction SET DocType=3 WHERE TransactionID=1; UPDATE OrderTransaction SET DocType=2 WHERE TransactionID=3")
+        objDB.sqlExecute("INSERT INTO DocumentType VALUES (3, 0, 1, 1, 'SV'); UPDATE OrderTransaction SET DocType=3 WHERE TransactionID=1; UPDATE OrderTransaction SET DocType=2 WHERE TransactionID=3", objCnn)
         Dim strHTML As String = Report(1)
         Assert.Contains(">RC202612/000001<", strHTML)
         Assert.Contains(">CP202612/000003<", strHTML)
 
-        Execute("UPDATE Property SET FrontSystemType=1")
+        objDB.sqlExecute("UPDATE Property SET FrontSystemType=1", objCnn)
         Assert.Contains(">SV202612/000001<", Report(1))
     End Sub
 
     <Fact>
     Public Sub VoidedReceipt_IsRedAndLeftOutOfTheTotals()
-        Execute("UPDATE OrderTransaction SET TransactionStatusID=99 WHERE TransactionID=1")
+        objDB.sqlExecute("UPDATE OrderTransaction SET TransactionStatusID=99 WHERE TransactionID=1", objCnn)
         Dim strHTML As String = Report(1)
 
         Assert.Contains("class=""smallRedText""><a class=""smallText""", strHTML)
