@@ -78,7 +78,7 @@ Public Class stReports
         PayTypeList = GetSalePayType(ShopID.ToString, StartDate, EndDate, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleGroupSummary", objCnn)
-        objDB.sqlExecute("create table DummySaleGroupSummary (TransactionID int, ComputerID int,ProductGroupID int,ProductGroupName varchar(200),Amount decimal(18,4),Price decimal(18,4),RetailPrice decimal(18,4),VATAmount decimal(18,4),SalePrice decimal(18,4), MemberDiscount decimal(18,4), StaffDiscount decimal(18,4),CouponDiscount decimal(18,4),VoucherDiscount decimal(18,4),OtherPercentDiscount decimal(18,4),EachProductOtherDiscount decimal(18,4),PricePromotionDiscount decimal(18,4))", objCnn)
+        objDB.sqlExecute("create temporary table DummySaleGroupSummary (TransactionID int, ComputerID int,ProductGroupID int,ProductGroupName varchar(200),Amount decimal(18,4),Price decimal(18,4),RetailPrice decimal(18,4),VATAmount decimal(18,4),SalePrice decimal(18,4), MemberDiscount decimal(18,4), StaffDiscount decimal(18,4),CouponDiscount decimal(18,4),VoucherDiscount decimal(18,4),OtherPercentDiscount decimal(18,4),EachProductOtherDiscount decimal(18,4),PricePromotionDiscount decimal(18,4))", objCnn)
         objDB.sqlExecute("ALTER TABLE DummySaleGroupSummary ADD PRIMARY KEY (TransactionID,ComputerID,ProductGroupID)", objCnn)
         Dim strSQL As String = ""
         strSQL = "select a.TransactionID,a.ComputerID,IF(pg.ProductGroupID is NULL,0,pg.ProductGroupID),IF(pg.ProductGroupName is NULL,'-',pg.ProductGroupName),SUM(b.Amount) AS Amount,SUM(IF(b.ProductSetType >= 0, IF(b.VATType = 1, c.TotalPrice * 100 / (100+a.VATPercent),c.TotalPrice), 0)) AS Price,SUM(IF(b.ProductSetType >= 0, IF(b.VATType = 1, c.TotalRetailPrice * 100 / (100+a.VATPercent),c.TotalRetailPrice), 0)) AS RetailPrice, SUM(IF(b.ProductSetType >= 0,IF(b.VATType = 1,c.TotalRetailPrice*a.VATPercent/(100+a.VATPercent)  , IF(b.VATType = 0, 0, c.TotalRetailPrice * a.VATPercent/100)),0)) AS VATAmount, SUM(c.SalePrice) AS SalePrice,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount,SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount,SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount from OrderTransaction a inner join OrderDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID inner join OrderDiscountDetail c ON b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID left outer join Products p ON  b.ProductID=p.ProductID left outer join ProductDept pd ON p.ProductDeptID=pd.ProductDeptID left outer join ProductGroup pg ON  pd.ProductGroupID=pg.ProductGroupID where a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3) " & ConditionStr & " GROUP BY a.TransactionID,a.ComputerID,pg.ProductGroupID,pg.ProductGroupName"
@@ -88,10 +88,10 @@ Public Class stReports
         ColumnData = objDB.List(strSQL, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyDocType", objCnn)
-        objDB.sqlExecute("create table DummyDocType (DocumentTypeID int, ComputerID int, DocumentTypeHeader varchar(50))", objCnn)
+        objDB.sqlExecute("create temporary table DummyDocType (DocumentTypeID int, ComputerID int, DocumentTypeHeader varchar(50))", objCnn)
         objDB.sqlExecute("insert into DummyDocType select DocumentTypeID,ComputerID,DocumentTypeHeader from DocumentType where DocumentTypeID=11 AND langid=" + LangID.ToString, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummySession", objCnn)
-        objDB.sqlExecute("create table DummySession (SessionID int, ComputerID int, SessionNumber smallint, PRIMARY KEY (SessionID,ComputerID))", objCnn)
+        objDB.sqlExecute("create temporary table DummySession (SessionID int, ComputerID int, SessionNumber smallint, PRIMARY KEY (SessionID,ComputerID))", objCnn)
         If ViewOption <> 1 Then
 
             Dim rs As DataTable
@@ -128,7 +128,7 @@ Public Class stReports
         ElseIf ViewOption = 2 Then
 
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyCalTran", objCnn)
-            objDB.sqlExecute("create table DummyCalTran (SessionNo int, ZoneID int, SaleDate datetime, ServiceCharge decimal(18,4), ServiceChargeVAT decimal(18,4), TransactionVATable decimal(18,4), TransactionVAT decimal(18,4), TransactionExcludeVAT decimal(18,4), NoCustomer decimal(18,4) , PRIMARY KEY (SessionNo,ZoneID,SaleDate))", objCnn)
+            objDB.sqlExecute("create temporary table DummyCalTran (SessionNo int, ZoneID int, SaleDate datetime, ServiceCharge decimal(18,4), ServiceChargeVAT decimal(18,4), TransactionVATable decimal(18,4), TransactionVAT decimal(18,4), TransactionExcludeVAT decimal(18,4), NoCustomer decimal(18,4) , PRIMARY KEY (SessionNo,ZoneID,SaleDate))", objCnn)
 
             strSQL = "select ds.SessionNumber, tz.ZoneID, a.SaleDate,SUM(a.ServiceCharge),SUM(a.ServiceChargeVAT),SUM(TransactionVATable),SUM(TransactionVAT),SUM(TransactionExcludeVAT),SUM(NoCustomer) from OrderTransaction a left outer join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID left outer join TableNo tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID left outer join DummySession ds ON ss.SessionID=ds.SessionID AND ss.ComputerID=ds.ComputerID where a.ReceiptID>0 AND a.TransactionStatusID=2 " & ConditionStr & " group by  ds.SessionNumber, tz.ZoneID, a.SaleDate"
 
@@ -147,7 +147,7 @@ Public Class stReports
 
         Else
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyCalTran", objCnn)
-            objDB.sqlExecute("create table DummyCalTran (SessionNo int, ZoneID int, SaleMonth int, SaleYear int, ServiceCharge decimal(18,4), ServiceChargeVAT decimal(18,4), TransactionVATable decimal(18,4), TransactionVAT decimal(18,4), TransactionExcludeVAT decimal(18,4), NoCustomer decimal(18,4) , PRIMARY KEY (SessionNo,ZoneID,SaleMonth,SaleYear))", objCnn)
+            objDB.sqlExecute("create temporary table DummyCalTran (SessionNo int, ZoneID int, SaleMonth int, SaleYear int, ServiceCharge decimal(18,4), ServiceChargeVAT decimal(18,4), TransactionVATable decimal(18,4), TransactionVAT decimal(18,4), TransactionExcludeVAT decimal(18,4), NoCustomer decimal(18,4) , PRIMARY KEY (SessionNo,ZoneID,SaleMonth,SaleYear))", objCnn)
 
             strSQL = "select ds.SessionNumber, tz.ZoneID, MONTH(a.SaleDate),YEAR(a.SaleDate),SUM(a.ServiceCharge),SUM(a.ServiceChargeVAT),SUM(TransactionVATable),SUM(TransactionVAT),SUM(TransactionExcludeVAT),SUM(NoCustomer) from OrderTransaction a left outer join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID left outer join TableNo tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID left outer join DummySession ds ON ss.SessionID=ds.SessionID AND ss.ComputerID=ds.ComputerID where a.ReceiptID>0 AND a.TransactionStatusID=2 " & ConditionStr & " group by  ds.SessionNumber, tz.ZoneID, MONTH(a.SaleDate),YEAR(a.SaleDate)"
 

@@ -1,6 +1,6 @@
 Imports MySql.Data.MySqlClient
 
-' The report makes and drops Dummy* tables in the one database: no two tests run at once.
+' Each test reloads the sample rows into the one database: no two tests run at once.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ' Each test starts from db/sample.sql (two zones, sales 1 and 2 on 2026-12-01, sale 3 on 2026-12-02)
@@ -8,12 +8,12 @@ Imports MySql.Data.MySqlClient
 Public Class stReportsTests
     Implements IDisposable
 
+    Private strConnection As String = Environment.GetEnvironmentVariable("CHECKSUMMARY_DB")
     Private objCnn As MySqlConnection
     Private objReport As New stReports
     Private objDB As New POSMySQL.POSControl.CDBUtil
 
     Public Sub New()
-        Dim strConnection As String = Environment.GetEnvironmentVariable("CHECKSUMMARY_DB")
         If strConnection = "" Then strConnection = "Server=127.0.0.1;Port=3307;Database=checksummary;Uid=report;Pwd=report"
         objCnn = New MySqlConnection(strConnection)
         objCnn.Open()
@@ -74,6 +74,19 @@ Public Class stReportsTests
         Assert.Equal(2, Rows(strHTML).Count(Function(r) r(0) = "December"))
         Assert.Equal("230.00", Rows(strHTML).First(Function(r) r(0) = "December")(5))
         Assert.Equal("430.00", Cells(strHTML, "Grand Total")(4))
+    End Sub
+
+    <Fact>
+    Public Sub TwoReportsAtOnce_EachGetsItsOwnRows()
+        Dim Reports = Enumerable.Range(0, 8).Select(Function(n) Task.Run(Function()
+            Using objOther As New MySqlConnection(strConnection)
+                objOther.Open()
+                Dim ColumnData As DataTable = Nothing, PayTypeList As DataTable = Nothing, PayTypeData As DataTable = Nothing
+                Return New stReports().SaleReportByGroup(ColumnData, PayTypeList, PayTypeData, 1, "'2026-12-01'", "'2027-01-01'", 1, (n Mod 2 + 1).ToString, 0, 0, 1, objOther).Rows.Count
+            End Using
+        End Function)).ToArray()
+
+        Assert.Equal({3, 1, 3, 1, 3, 1, 3, 1}, Task.WhenAll(Reports).Result)
     End Sub
 
     <Fact>
