@@ -426,6 +426,7 @@ Public Class stReports
                     If DisplayVATType = "V" Then
                         GrandSubTotalVatable = GrandSubTotalVatable + dtTable.Rows(i)("TransactionVATable")
                         SumSubTotalVatable = SumSubTotalVatable + dtTable.Rows(i)("TransactionVATable")
+                        SumSubTotalServiceCharge = SumSubTotalServiceCharge + (dtTable.Rows(i)("ServiceCharge") + dtTable.Rows(i)("ServiceChargeVAT"))
                         dblTotalServiceCharge = dblTotalServiceCharge + (dtTable.Rows(i)("ServiceCharge") + dtTable.Rows(i)("ServiceChargeVAT"))
                     Else
                         GrandSubTotalVatable = GrandSubTotalVatable + (dtTable.Rows(i)("TransactionVATable") - dtTable.Rows(i)("TransactionVAT"))

@@ -56,6 +56,7 @@ Public Class stReportsTests
 
     <Fact>
     Public Sub ByDay_WritesARowPerDayUnderEachZone()
+        objDB.sqlExecute("UPDATE OrderTransaction SET ServiceCharge=10, ServiceChargeVAT=0.7 WHERE TransactionID=2", objCnn)
         Dim strHTML As String = Report(2)
 
         Dim Hall As String()() = Rows(strHTML).SkipWhile(Function(r) Not r(0).StartsWith("Zone: Hall")).ToArray()
@@ -63,7 +64,8 @@ Public Class stReportsTests
         Assert.Equal("150.00", Hall(1)(5))
         Assert.Equal("80.00", Hall(2)(5))
         Assert.Equal("230.00", Hall(3)(5))
-        Assert.Contains(">Zone: Garden <", strHTML)
+        Dim Garden As String()() = Rows(strHTML).SkipWhile(Function(r) Not r(0).StartsWith("Zone: Garden")).ToArray()
+        Assert.Equal({"Sub Total", "4", "-", "200.00", "10.70"}, Garden(2).Take(5).ToArray())
         Assert.Equal(Hall(1).Length, Cells(strHTML, "Grand Total").Length + 1)
     End Sub
 
